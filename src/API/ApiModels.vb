@@ -15,5 +15,9 @@ Public Class OutputHoaDonDienTu
 	Public Property [error] As String
 	Public Property data As HoaDonDienTu_Result_data
 End Class
+Public Class HoaDonDienTu_Result_data
+    Public Property inv_InvoiceAuth_id As String
+    Public Property inv_invoiceNumber As Integer
+End Class
 
 End Namespace

@@ -1,5 +1,19 @@
 Namespace API
 ''' <summary>
+''' Request to create (editmode 1) or edit (editmode 2) invoices; both post to InvoiceAPI/Save.
+''' </summary>
+Public Class InputTaoHoaDonDienTu
+    Public Property editmode As Integer '-- 1 tạo mới, 2 sửa
+    Public Property data As List(Of InputTaoHoaDonDienTu_data)
+End Class
+Public Class InputTaoHoaDonDienTu_data
+    Inherits InputTaoHoaDonThayThe_data
+    Public Property inv_InvoiceAuth_id As String '-- Id hóa đơn cần sửa
+End Class
+Public Class InputTaoHoaDonThayThe
+    Public Property data As List(Of InputTaoHoaDonThayThe_data)
+End Class
+''' <summary>
 ''' Request for a replacement invoice, with buyer, seller bank and student fields plus item lines.
 ''' </summary>
 Public Class InputTaoHoaDonThayThe_data
