@@ -23,11 +23,12 @@ Public Module mdlCommon
     Public Const gMatKhau As String = "<password>"
     Public Const gMaDonVi As String = "VP"
     Public gToken As String = ""
+    Public gApiLink As String = "http://tenant.minvoice.example"
 
     Public Function GetToken() As String
         Try
 
-            Dim request As WebRequest = WebRequest.Create(New Uri("http://tenant.minvoice.example/api/Account/Login"))
+            Dim request As WebRequest = WebRequest.Create(New Uri(gApiLink + "/api/Account/Login"))
 
             'Body your web api
             Dim myParameters As String = "{" + """username""" + ":" + """" + gTaiKhoan + """" + "," + """password""" + ":" + """" + gMatKhau + """" + "," + """ma_dvcs""" + ":" + """" + gMaDonVi + """}"
@@ -86,7 +87,7 @@ Public Module mdlCommon
     Public Function TaoHoaDon(ByVal obj As InputTaoHoaDonDienTu) As OutputHoaDonDienTu
         Try
             Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
-            Dim Url As String = "http://tenant.minvoice.example/api/InvoiceAPI/Save"
+            Dim Url As String = gApiLink + "/api/InvoiceAPI/Save"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
             _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
@@ -98,7 +99,7 @@ Public Module mdlCommon
     Public Function TaoHoaDonSign(ByVal obj As InputTaoHoaDonDienTu) As OutputHoaDonDienTu
         Try
             Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
-            Dim Url As String = "http://tenant.minvoice.example/api/InvoiceAPI/SaveSign"
+            Dim Url As String = gApiLink + "/api/InvoiceAPI/SaveSign"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
             _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
@@ -109,8 +110,8 @@ Public Module mdlCommon
     End Function
     Public Sub InHoaDon(ByVal inv_InvoiceAuth_id As String)
         Try
-            Dim Url As String = "http://tenant.minvoice.example/api/Invoice/Preview?id={" + inv_InvoiceAuth_id + "}"
-            Process.Start(Url)
+            Dim Url As String = gApiLink + "/api/Invoice/Preview?id={" + inv_InvoiceAuth_id + "}"
+            Process.Start(New ProcessStartInfo(Url) With {.UseShellExecute = True})
         Catch ex As Exception
             Throw ex
         End Try
@@ -118,7 +119,7 @@ Public Module mdlCommon
     Public Function TaoHoaDonThayThe(ByVal obj As InputTaoHoaDonThayThe) As OutputHoaDonDienTu
         Try
             Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
-            Dim Url As String = "http://tenant.minvoice.example/api/InvoiceAPI/ThayThe"
+            Dim Url As String = gApiLink + "/api/InvoiceAPI/ThayThe"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
             _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
@@ -130,7 +131,7 @@ Public Module mdlCommon
     Public Function SuaHoaDon(ByVal obj As InputTaoHoaDonDienTu) As OutputHoaDonDienTu
         Try
             Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
-            Dim Url As String = "http://tenant.minvoice.example/api/InvoiceAPI/Save"
+            Dim Url As String = gApiLink + "/api/InvoiceAPI/Save"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
             _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
@@ -142,7 +143,7 @@ Public Module mdlCommon
     Public Function XoaHoaDon(ByVal inv_InvoiceAuth_id As String, sovb As String, ngayvb As String, ghi_chu As String) As OutXoaHoaDon
         Try
             Dim _OutXoaHoaDon As New OutXoaHoaDon
-            Dim Url As String = "http://tenant.minvoice.example/api/Invoice/xoaboHD"
+            Dim Url As String = gApiLink + "/api/Invoice/xoaboHD"
             Dim Json As String = "{" + """inv_InvoiceAuth_id""" + ":" + """" + inv_InvoiceAuth_id + """" + "," + """inv_InvoiceAuth_id""" + ":" + """" + inv_InvoiceAuth_id + """" + "," + """sovb""" + ":" + """" + sovb + """" + "," + """ngayvb""" + ":" + """" + ngayvb + """" + "," + """ghi_chu""" + ":" + """" + ghi_chu + """}"
             Dim responText As String = GetApi(Url, Json)
             _OutXoaHoaDon = JsonConvert.DeserializeObject(Of OutXoaHoaDon)(responText)
