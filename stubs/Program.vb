@@ -39,7 +39,7 @@ Public Module StandInServer
             If path.StartsWith("/api/") Then
                 reply = MInvoiceStandIn.Answer(context.Request, path, body)
             Else
-                reply = 404
+                reply = ViettelStandIn.Answer(context.Request, path, body)
             End If
         Catch ex As Exception
             reply = 400

@@ -16,6 +16,7 @@ Public Module StandIn
         probe.Stop()
         StandInServer.Start(url)
         gApiLink = url
+        APILinkViettel = url
         Return url
     End Function
 End Module

@@ -15,7 +15,7 @@ Public Module mdlCommonViettel
 
     Public Const UserViettel As String = "0000000000"
     Public Const PassViettel As String = "<password>"
-    Public Const APILinkViettel As String = "https://api-vinvoice.viettel.vn"
+    Public APILinkViettel As String = "https://api-vinvoice.viettel.vn"
     Public Const CodeTaxViettel As String = "0000000000" ''mã số thuế
     Public Const CertificateSerial As String = "<certificate-serial>"
     Private access_token As String = ""
