@@ -82,6 +82,15 @@ Public Class MInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub TaoHoaDonSendsAmountsAboveSixteenMillionExactly()
+        Dim invoice = NewInvoice("1C26TLN", "Lê Văn C")
+        invoice.details(0).data(0).inv_unitPrice = 123456789
+        invoice.details(0).data(0).inv_TotalAmount = 123456789
+        Dim saved = TaoHoaDon(New InputTaoHoaDonDienTu With {.editmode = 1, .data = New List(Of InputTaoHoaDonDienTu_data) From {invoice}})
+        Assert.Contains("Total: 123556789", PreviewPage(saved.data.inv_InvoiceAuth_id))
+    End Sub
+
+    <Fact>
     Public Sub TaoHoaDonSignCreatesASignedInvoice()
         Dim saved = TaoHoaDonSign(New InputTaoHoaDonDienTu With {.editmode = 1, .data = New List(Of InputTaoHoaDonDienTu_data) From {NewInvoice("1C26TKY", "Trần Thị B")}})
         Assert.True(saved.ok, saved.error)

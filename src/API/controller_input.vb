@@ -62,19 +62,19 @@ Public Class InputTaoHoaDonThayThe_data_details_data
     Public Property inv_unitCode As String '-- Mã ĐVT
     Public Property inv_unitName As String '-- Tên ĐVT
     ''' <summary>
-    ''' Money and quantity fields here share the Single limit noted for inv_exchangeRate.
+    ''' Money and quantity fields are Decimal, so large amounts stay exact.
     ''' </summary>
-    Public Property inv_unitPrice As Single '-- Đơn giá nguyên tệ
-    Public Property inv_quantity As Single '-- Số lượng
-    Public Property inv_TotalAmountWithoutVat As Single '-- Thành tiền nguyên tệ
-    Public Property inv_vatAmount As Single '-- Thuế GTGT
-    Public Property inv_TotalAmount As Single '-- Nguyên tệ sau thuế
+    Public Property inv_unitPrice As Decimal '-- Đơn giá nguyên tệ
+    Public Property inv_quantity As Decimal '-- Số lượng
+    Public Property inv_TotalAmountWithoutVat As Decimal '-- Thành tiền nguyên tệ
+    Public Property inv_vatAmount As Decimal '-- Thuế GTGT
+    Public Property inv_TotalAmount As Decimal '-- Nguyên tệ sau thuế
     ''' <summary>
     ''' Defaults to False when not supplied.
     ''' </summary>
     Public Property inv_promotion As Boolean '-- Hàng khuyến mại
     Public Property inv_discountPercentage As Single '-- % CK
-    Public Property inv_discountAmount As Single '-- Tiền CK
+    Public Property inv_discountAmount As Decimal '-- Tiền CK
     Public Property ma_thue As String '-- Thuế suất
 End Class
 
