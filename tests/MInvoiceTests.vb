@@ -55,11 +55,16 @@ Public Class MInvoiceTests
         Dim token = GetToken()
         Assert.NotEqual("", token)
         Assert.Equal(token, gToken)
+        Dim builtIn = gMatKhau
         MInvoiceStandIn.AcceptedPassword = "another password"
         Try
             Assert.Equal("", GetToken())
-        Finally
+            gMatKhau = "mật ""khẩu"" \ mới"
             MInvoiceStandIn.AcceptedPassword = gMatKhau
+            Assert.NotEqual("", GetToken())
+        Finally
+            gMatKhau = builtIn
+            MInvoiceStandIn.AcceptedPassword = builtIn
         End Try
     End Sub
 
@@ -134,8 +139,8 @@ Public Class MInvoiceTests
     <Fact>
     Public Sub XoaHoaDonCancelsAKnownInvoiceOnly()
         Dim saved = Create("1C26TXO")
-        Assert.True(XoaHoaDon(saved.inv_InvoiceAuth_id, "01/2026", "2026-12-15", "Sai thông tin").ok)
-        Assert.Contains("State: cancelled by document 01/2026 of 2026-12-15: Sai thông tin", PreviewPage(saved.inv_InvoiceAuth_id))
+        Assert.True(XoaHoaDon(saved.inv_InvoiceAuth_id, "01/2026", "2026-12-15", "Sai ""mã số thuế"" \ MST").ok)
+        Assert.Contains("State: cancelled by document 01/2026 of 2026-12-15: Sai ""mã số thuế"" \ MST", PreviewPage(saved.inv_InvoiceAuth_id))
         Assert.False(XoaHoaDon(Guid.NewGuid().ToString(), "02/2026", "2026-12-15", "").ok)
     End Sub
 

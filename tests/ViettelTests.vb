@@ -83,11 +83,16 @@ Public Class ViettelTests
 
     <Fact>
     Public Sub ARefusedLoginThrowsAndAMissingRouteGivesTheLibraryError()
+        Dim builtIn = PassViettel
         ViettelStandIn.AcceptedPassword = "another password"
         Try
             Assert.Throws(Of Net.WebException)(Function() Issue(NewInvoice("079200000007")))
-        Finally
+            PassViettel = "mật ""khẩu"" \ mới"
             ViettelStandIn.AcceptedPassword = PassViettel
+            Assert.Null(Issue(NewInvoice("079200000007")).errorCode)
+        Finally
+            PassViettel = builtIn
+            ViettelStandIn.AcceptedPassword = builtIn
         End Try
         Dim reply = JsonConvert.DeserializeObject(Of Request)(webRequestViettel(APILinkViettel & Services & "NoSuchRoute", "{}", "POST", "application/json"))
         Assert.Equal("400", reply.errorCode)

@@ -19,8 +19,8 @@ Namespace API
 End Namespace
 Public Module mdlCommon
 
-    Public Const gTaiKhoan As String = "demo_user"
-    Public Const gMatKhau As String = "<password>"
+    Public gTaiKhoan As String = "demo_user"
+    Public gMatKhau As String = "<password>"
     Public Const gMaDonVi As String = "VP"
     Public gToken As String = ""
     Public gApiLink As String = "http://tenant.minvoice.example"
@@ -31,7 +31,7 @@ Public Module mdlCommon
             Dim request As WebRequest = WebRequest.Create(New Uri(gApiLink + "/api/Account/Login"))
 
             'Body your web api
-            Dim myParameters As String = "{" + """username""" + ":" + """" + gTaiKhoan + """" + "," + """password""" + ":" + """" + gMatKhau + """" + "," + """ma_dvcs""" + ":" + """" + gMaDonVi + """}"
+            Dim myParameters As String = "{" + """username""" + ":" + JsonConvert.ToString(gTaiKhoan) + "," + """password""" + ":" + JsonConvert.ToString(gMatKhau) + "," + """ma_dvcs""" + ":" + JsonConvert.ToString(gMaDonVi) + "}"
 
             Dim data As Byte() = System.Text.Encoding.UTF8.GetBytes(myParameters)
             request.Method = "POST"
@@ -144,7 +144,7 @@ Public Module mdlCommon
         Try
             Dim _OutXoaHoaDon As New OutXoaHoaDon
             Dim Url As String = gApiLink + "/api/Invoice/xoaboHD"
-            Dim Json As String = "{" + """inv_InvoiceAuth_id""" + ":" + """" + inv_InvoiceAuth_id + """" + "," + """inv_InvoiceAuth_id""" + ":" + """" + inv_InvoiceAuth_id + """" + "," + """sovb""" + ":" + """" + sovb + """" + "," + """ngayvb""" + ":" + """" + ngayvb + """" + "," + """ghi_chu""" + ":" + """" + ghi_chu + """}"
+            Dim Json As String = "{" + """inv_InvoiceAuth_id""" + ":" + JsonConvert.ToString(inv_InvoiceAuth_id) + "," + """inv_InvoiceAuth_id""" + ":" + JsonConvert.ToString(inv_InvoiceAuth_id) + "," + """sovb""" + ":" + JsonConvert.ToString(sovb) + "," + """ngayvb""" + ":" + JsonConvert.ToString(ngayvb) + "," + """ghi_chu""" + ":" + JsonConvert.ToString(ghi_chu) + "}"
             Dim responText As String = GetApi(Url, Json)
             _OutXoaHoaDon = JsonConvert.DeserializeObject(Of OutXoaHoaDon)(responText)
             Return _OutXoaHoaDon

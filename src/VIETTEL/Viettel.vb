@@ -13,8 +13,8 @@ Imports System.Data.Common
 Namespace VIETTEL
 Public Module mdlCommonViettel
 
-    Public Const UserViettel As String = "0000000000"
-    Public Const PassViettel As String = "<password>"
+    Public UserViettel As String = "0000000000"
+    Public PassViettel As String = "<password>"
     Public APILinkViettel As String = "https://api-vinvoice.viettel.vn"
     Public Const CodeTaxViettel As String = "0000000000" ''mã số thuế
     Public Const CertificateSerial As String = "<certificate-serial>"
@@ -44,7 +44,7 @@ Public Module mdlCommonViettel
         Dim urlLogin As String = APILinkViettel + "" + "/auth/login"
         Dim keyMethodPost As String = "POST"
         ''gọi API lay token 
-        strLogin = CallApiGetToken(urlLogin, "{""username"":""" + UserViettel + """,""password"":""" + PassViettel + """}", keyMethodPost, pContentType)
+        strLogin = CallApiGetToken(urlLogin, "{""username"":" + JsonConvert.ToString(UserViettel) + ",""password"":" + JsonConvert.ToString(PassViettel) + "}", keyMethodPost, pContentType)
         Dim res As responseGetAccessToken = JsonConvert.DeserializeObject(Of responseGetAccessToken)(strLogin)
         access_token = "access_token=" + res.access_token
     End Sub
