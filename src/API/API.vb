@@ -23,7 +23,7 @@ Public Module mdlCommon
     Public gMatKhau As String = "<password>"
     Public Const gMaDonVi As String = "VP"
     Public gToken As String = ""
-    Public gApiLink As String = "http://tenant.minvoice.example"
+    Public gApiLink As String = "https://tenant.minvoice.example"
 
     Public Function GetToken() As String
         Try
@@ -42,11 +42,14 @@ Public Module mdlCommon
             newStream.Write(data, 0, data.Length)
             newStream.Flush()
             newStream.Close()
-            Dim responStream As IO.Stream = request.GetResponse().GetResponseStream()
-            Dim reader As New IO.StreamReader(responStream)
-            Dim responText As String = reader.ReadToEnd()
-            reader.Close()
-            responStream.Close()
+            Dim responText As String
+            Using response As WebResponse = request.GetResponse()
+                Dim responStream As IO.Stream = response.GetResponseStream()
+                Dim reader As New IO.StreamReader(responStream)
+                responText = reader.ReadToEnd()
+                reader.Close()
+                responStream.Close()
+            End Using
 
             Dim tk As New Token
             tk = JsonConvert.DeserializeObject(Of Token)(responText)
@@ -74,12 +77,14 @@ Public Module mdlCommon
             newStream.Write(data, 0, data.Length)
             newStream.Flush()
             newStream.Close()
-            Dim responStream As IO.Stream = request.GetResponse().GetResponseStream()
-            Dim reader As New IO.StreamReader(responStream)
-            Dim responText As String = reader.ReadToEnd()
-            reader.Close()
-            responStream.Close()
-            Return responText
+            Using response As WebResponse = request.GetResponse()
+                Dim responStream As IO.Stream = response.GetResponseStream()
+                Dim reader As New IO.StreamReader(responStream)
+                Dim responText As String = reader.ReadToEnd()
+                reader.Close()
+                responStream.Close()
+                Return responText
+            End Using
         Catch ex As Exception
             Throw ex
         End Try
