@@ -95,7 +95,7 @@ Public Class ViettelTests
             ViettelStandIn.AcceptedPassword = builtIn
         End Try
         Dim reply = JsonConvert.DeserializeObject(Of Request)(webRequestViettel(APILinkViettel & Services & "NoSuchRoute", "{}", "POST", "application/json"))
-        Assert.Equal("400", reply.errorCode)
+        Assert.Equal("404", reply.errorCode)
         Assert.Contains("404", reply.description)
     End Sub
 

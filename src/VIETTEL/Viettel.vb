@@ -148,8 +148,12 @@ Public Module mdlCommonViettel
                 HttpWResponseStr = streamReader.ReadToEnd()
             End Using
             Return HttpWResponseStr
+        Catch ex As WebException When ex.Response IsNot Nothing
+            Using streamReader = New StreamReader(ex.Response.GetResponseStream())
+                Return "{""errorCode"": " & CInt(CType(ex.Response, HttpWebResponse).StatusCode) & ",""description"": " + JsonConvert.ToString(ex.Message + " " + streamReader.ReadToEnd()) + "}"
+            End Using
         Catch ex As Exception
-            Return "{""errorCode"": 400,""description"": """ + ex.Message + """}"
+            Return "{""errorCode"": 400,""description"": " + JsonConvert.ToString(ex.Message) + "}"
         End Try
 
     End Function
