@@ -41,7 +41,7 @@ Public Module mdlCommonViettel
         Dim strLogin As String
         Dim bReadToken As Boolean = True '' hàm API lấy token và gửi hóa đơn đạng phân chia thành 2 trương hợp, nếu gọi lấy token thì truyền lên true, ngược lại truyền false
         Dim pContentType As String = "application/json"
-        Dim urlLogin As String = APILinkViettel + "" + "/auth/login"
+        Dim urlLogin As String = APILinkViettel + "/auth/login"
         Dim keyMethodPost As String = "POST"
         ''gọi API lay token 
         strLogin = CallApiGetToken(urlLogin, "{""username"":" + JsonConvert.ToString(UserViettel) + ",""password"":" + JsonConvert.ToString(PassViettel) + "}", keyMethodPost, pContentType)
@@ -58,8 +58,7 @@ Public Module mdlCommonViettel
         request.Timeout = 30000
         If Not String.IsNullOrEmpty(pzData) Then
             Using streamWriter = New StreamWriter(request.GetRequestStream())
-                Dim json As String = pzData
-                streamWriter.Write(json)
+                streamWriter.Write(pzData)
                 streamWriter.Flush()
                 streamWriter.Close()
             End Using
@@ -134,8 +133,7 @@ Public Module mdlCommonViettel
         request.Timeout = 30000
         If Not String.IsNullOrEmpty(pzData) Then
             Using streamWriter = New StreamWriter(request.GetRequestStream())
-                Dim json As String = pzData
-                streamWriter.Write(json)
+                streamWriter.Write(pzData)
                 streamWriter.Flush()
                 streamWriter.Close()
             End Using
