@@ -51,8 +51,7 @@ Public Module mdlCommon
                 responStream.Close()
             End Using
 
-            Dim tk As New Token
-            tk = JsonConvert.DeserializeObject(Of Token)(responText)
+            Dim tk As Token = JsonConvert.DeserializeObject(Of Token)(responText)
             If IsNothing(tk) Then
                 gToken = ""
             Else
@@ -91,24 +90,20 @@ Public Module mdlCommon
     End Function
     Public Function TaoHoaDon(ByVal obj As InputTaoHoaDonDienTu) As OutputHoaDonDienTu
         Try
-            Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
             Dim Url As String = gApiLink + "/api/InvoiceAPI/Save"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
-            _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
-            Return _OutputHoaDonDienTu
+            Return JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
         Catch ex As Exception
             Throw ex
         End Try
     End Function
     Public Function TaoHoaDonSign(ByVal obj As InputTaoHoaDonDienTu) As OutputHoaDonDienTu
         Try
-            Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
             Dim Url As String = gApiLink + "/api/InvoiceAPI/SaveSign"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
-            _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
-            Return _OutputHoaDonDienTu
+            Return JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
         Catch ex As Exception
             Throw ex
         End Try
@@ -123,36 +118,30 @@ Public Module mdlCommon
     End Sub
     Public Function TaoHoaDonThayThe(ByVal obj As InputTaoHoaDonThayThe) As OutputHoaDonDienTu
         Try
-            Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
             Dim Url As String = gApiLink + "/api/InvoiceAPI/ThayThe"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
-            _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
-            Return _OutputHoaDonDienTu
+            Return JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
         Catch ex As Exception
             Throw ex
         End Try
     End Function
     Public Function SuaHoaDon(ByVal obj As InputTaoHoaDonDienTu) As OutputHoaDonDienTu
         Try
-            Dim _OutputHoaDonDienTu As New OutputHoaDonDienTu
             Dim Url As String = gApiLink + "/api/InvoiceAPI/Save"
             Dim Json As String = JsonConvert.SerializeObject(obj)
             Dim responText As String = GetApi(Url, Json)
-            _OutputHoaDonDienTu = JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
-            Return _OutputHoaDonDienTu
+            Return JsonConvert.DeserializeObject(Of OutputHoaDonDienTu)(responText)
         Catch ex As Exception
             Throw ex
         End Try
     End Function
     Public Function XoaHoaDon(ByVal inv_InvoiceAuth_id As String, sovb As String, ngayvb As String, ghi_chu As String) As OutXoaHoaDon
         Try
-            Dim _OutXoaHoaDon As New OutXoaHoaDon
             Dim Url As String = gApiLink + "/api/Invoice/xoaboHD"
             Dim Json As String = "{" + """inv_InvoiceAuth_id""" + ":" + JsonConvert.ToString(inv_InvoiceAuth_id) + "," + """inv_InvoiceAuth_id""" + ":" + JsonConvert.ToString(inv_InvoiceAuth_id) + "," + """sovb""" + ":" + JsonConvert.ToString(sovb) + "," + """ngayvb""" + ":" + JsonConvert.ToString(ngayvb) + "," + """ghi_chu""" + ":" + JsonConvert.ToString(ghi_chu) + "}"
             Dim responText As String = GetApi(Url, Json)
-            _OutXoaHoaDon = JsonConvert.DeserializeObject(Of OutXoaHoaDon)(responText)
-            Return _OutXoaHoaDon
+            Return JsonConvert.DeserializeObject(Of OutXoaHoaDon)(responText)
         Catch ex As Exception
             Throw ex
         End Try
